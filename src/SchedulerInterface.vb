@@ -135,10 +135,8 @@ Public Class SchedulerInterface
     End Sub
 
     Public Sub New(ByVal debugMode As Boolean)
-        ' Initialize runs before _DebugMode is assigned, so failures while loading the keys always
-        ' take the non-debug path: they return False quietly even when debugMode is True.
-        Initialize()
         _DebugMode = debugMode
+        Initialize()
 
         If _DebugMode = True Then
             Console.WriteLine("Debug Mode is on!!")
