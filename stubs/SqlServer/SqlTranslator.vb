@@ -23,9 +23,7 @@ Public Module SqlTranslator
                 Return True
             End If
         Next
-        whenTrue = rest
-        whenFalse = ""
-        Return True
+        Return False
     End Function
 
     Public Function ToSqlite(ByVal sql As String) As String
