@@ -178,9 +178,10 @@ Public Class TdsSession
             pos += 8 ' type, max length, collation
             Dim value As String = Nothing
             If maxLength = &HFFFF Then
-                If BitConverter.ToUInt64(message, pos) <> ULong.MaxValue Then
+                Dim isNull As Boolean = BitConverter.ToUInt64(message, pos) = ULong.MaxValue
+                pos += 8 ' total length
+                If Not isNull Then
                     Dim text As New MemoryStream
-                    pos += 8
                     Dim chunk As Integer = BitConverter.ToInt32(message, pos)
                     Do While chunk > 0
                         text.Write(message, pos + 4, chunk)
@@ -189,8 +190,6 @@ Public Class TdsSession
                     Loop
                     value = Encoding.Unicode.GetString(text.ToArray())
                     pos += 4
-                Else
-                    pos += 8
                 End If
             Else
                 Dim length As Integer = BitConverter.ToUInt16(message, pos)
