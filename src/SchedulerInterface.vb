@@ -384,9 +384,10 @@ Public Class SchedulerInterface
             If Not attributeNode Is Nothing Then
                 ' build server to connect to
                 dbServerName = attributeNode.Value
-                ' Only the server name comes from the config file; the database name and login are
-                ' fixed in this string.
-                ConnectionString = "Server=" & dbServerName & ";Database=privivo;UID=sa;Password=YOUR_DB_PASSWORD"
+                ' The server name and login come from the config file; the database name is fixed.
+                ConnectionString = "Server=" & dbServerName & ";Database=privivo;UID=" & _
+                    doc.SelectSingleNode("configuration/appSettings/add[@key = 'dbuser']").Attributes("value").Value & _
+                    ";Password=" & doc.SelectSingleNode("configuration/appSettings/add[@key = 'dbpassword']").Attributes("value").Value
 
                 DbConnection1 = New SqlConnection(ConnectionString)
                 DbConnection1.Open()

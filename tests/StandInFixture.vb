@@ -7,13 +7,14 @@ Public Class StandInFixture
 
     Public Shared ReadOnly ConfigFile As String = Path.Combine(Application.StartupPath, "privivo.exe.config")
     Public ReadOnly Port As Integer = FreePort()
+    Public Const Login As String = "scheduler", Password As String = "test-password"
     Public ReadOnly Database As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".db")
     Private ReadOnly _server As Process
 
     Public Sub New()
         Dim folder As String = Path.GetDirectoryName(New Uri(GetType(StandInFixture).Assembly.CodeBase).LocalPath)
-        Dim args As String = String.Format("""{0}"" {1} ""{2}"" ""{3}"" ""{4}""", Path.Combine(folder, "SqlServer.exe"), _
-                                           Port, Database, Path.Combine(folder, "schema.sql"), Path.Combine(folder, "data.sql"))
+        Dim args As String = String.Format("""{0}"" {1} ""{2}"" {3} {4} ""{5}"" ""{6}""", Path.Combine(folder, "SqlServer.exe"), _
+                                           Port, Database, Login, Password, Path.Combine(folder, "schema.sql"), Path.Combine(folder, "data.sql"))
         _server = Process.Start(New ProcessStartInfo("mono", args) With {.UseShellExecute = False})
         For attempt As Integer = 1 To 100
             Try
@@ -29,7 +30,8 @@ Public Class StandInFixture
 
     Public Shared Sub WriteConfig(ByVal serverPort As Integer)
         File.WriteAllText(ConfigFile, "<configuration><appSettings><add key=""dbserver"" value=""127.0.0.1," & _
-                          serverPort & """ /></appSettings></configuration>")
+                          serverPort & """ /><add key=""dbuser"" value=""" & Login & """ /><add key=""dbpassword"" value=""" & _
+                          Password & """ /></appSettings></configuration>")
     End Sub
 
     Public Shared Function FreePort() As Integer

@@ -1,7 +1,7 @@
 ' Stand-in for SQL Server: one client connection, spoken to in TDS 7.4 (the public MS-TDS spec).
 
 ''' <summary>
-''' Answers PRELOGIN (encryption not supported), LOGIN7, SQL batches, sp_executesql RPCs and
+''' Answers PRELOGIN (encryption not supported), LOGIN7 with the one login it is given, SQL batches, sp_executesql RPCs and
 ''' attention, one request at a time. Results go back as COLMETADATA, ROW and DONE tokens; a
 ''' failing statement as an ERROR token and a DONE with the error flag.
 ''' </summary>
@@ -33,13 +33,17 @@ Public Class TdsSession
 
     Private ReadOnly _stream As Stream
     Private ReadOnly _db As SqliteConnection
+    Private ReadOnly _login As String
+    Private ReadOnly _password As String
     Private _packetSize As Integer = 4096
     Private _packetId As Integer = 1
     Private _out As New TokenWriter
 
-    Public Sub New(ByVal stream As Stream, ByVal db As SqliteConnection)
+    Public Sub New(ByVal stream As Stream, ByVal db As SqliteConnection, ByVal login As String, ByVal password As String)
         _stream = stream
         _db = db
+        _login = login
+        _password = password
     End Sub
 
     Public Sub Run()
@@ -116,6 +120,18 @@ Public Class TdsSession
         _packetSize = BitConverter.ToInt32(message, 8)
         Dim database As String = Encoding.Unicode.GetString(message, BitConverter.ToUInt16(message, 68), _
                                                             BitConverter.ToUInt16(message, 70) * 2)
+        Dim login As String = Encoding.Unicode.GetString(message, BitConverter.ToUInt16(message, 40), _
+                                                         BitConverter.ToUInt16(message, 42) * 2)
+        ' the password's bytes come XORed with 0xA5 after their nibbles were swapped
+        Dim password(BitConverter.ToUInt16(message, 46) * 2 - 1) As Byte
+        For i As Integer = 0 To password.Length - 1
+            Dim b As Integer = message(BitConverter.ToUInt16(message, 44) + i) Xor &HA5
+            password(i) = CByte(((b << 4) Or (b >> 4)) And &HFF)
+        Next
+        If login <> _login OrElse Encoding.Unicode.GetString(password) <> _password Then
+            Fail("Login failed for user '" & login & "'.", False)
+            Return
+        End If
         Dim body As New TokenWriter
         body.WriteByte(1)
         body.BVarChar(database)
