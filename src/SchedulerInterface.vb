@@ -608,7 +608,7 @@ Public Class SchedulerInterface
         Dim sRetVal As String
         Dim sSelectSql, sFromSql, sWhereSql As String
         Dim retCode As Integer
-        Dim providerData As OfficeDataStruct
+        Dim officeData As OfficeDataStruct
 
         sSelectSql = ""
         sFromSql = ""
@@ -642,19 +642,19 @@ Public Class SchedulerInterface
 
                 dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sRetVal)
                 Do While dr.Read()
-                    providerData = Nothing
+                    officeData = Nothing
 
-                    providerData.OfficeId = intNullToEmpty(dr.Item("office_id"))
-                    providerData.OfficeName = sNullToEmpty(dr.Item("name"))
-                    providerData.Address1 = sNullToEmpty(dr.Item("address1"))
-                    providerData.Address2 = sNullToEmpty(dr.Item("address2"))
-                    providerData.City = sNullToEmpty(dr.Item("city"))
-                    providerData.State = sNullToEmpty(dr.Item("state"))
-                    providerData.Zip = sNullToEmpty(dr.Item("zip"))
-                    providerData.Phone1 = sNullToEmpty(dr.Item("phone1"))
-                    providerData.Phone2 = sNullToEmpty(dr.Item("phone2"))
+                    officeData.OfficeId = intNullToEmpty(dr.Item("office_id"))
+                    officeData.OfficeName = sNullToEmpty(dr.Item("name"))
+                    officeData.Address1 = sNullToEmpty(dr.Item("address1"))
+                    officeData.Address2 = sNullToEmpty(dr.Item("address2"))
+                    officeData.City = sNullToEmpty(dr.Item("city"))
+                    officeData.State = sNullToEmpty(dr.Item("state"))
+                    officeData.Zip = sNullToEmpty(dr.Item("zip"))
+                    officeData.Phone1 = sNullToEmpty(dr.Item("phone1"))
+                    officeData.Phone2 = sNullToEmpty(dr.Item("phone2"))
 
-                    officeList.Add(providerData)
+                    officeList.Add(officeData)
                 Loop
                 dr.Close()
             Catch ex As Exception
