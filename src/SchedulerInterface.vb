@@ -276,7 +276,7 @@ Public Class SchedulerInterface
     Public Function UpdateAppointmentStatus(ByVal appointmentId As Integer, ByVal confirmStatus As AppointmentStatus) As Object
         Dim retCode As Integer
 
-        retcode = UpdateAppointmentStatusToDB(appointmentId, confirmStatus)
+        retCode = UpdateAppointmentStatusToDB(appointmentId, confirmStatus)
 
         Return retCode
     End Function
