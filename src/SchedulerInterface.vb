@@ -299,17 +299,17 @@ Public Class SchedulerInterface
                 Dim element As XmlElement = Nothing
 
                 ' registry keys holding the install location
-                Dim filePath As String = "SOFTWARE\Melralin Solutions"
-                Dim x64filePath As String = "SOFTWARE\Wow6432Node\Melralin Solutions"
+                Dim keyPath As String = "SOFTWARE\Melralin Solutions"
+                Dim x64KeyPath As String = "SOFTWARE\Wow6432Node\Melralin Solutions"
                 Dim registryKey As Microsoft.Win32.RegistryKey = Nothing
                 Dim locationName As String = String.Empty
                 Dim folderName As String = String.Empty
                 Dim configFilePath As String = String.Empty
 
                 Try
-                    registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(filePath, False)
+                    registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(keyPath, False)
                     If registryKey Is Nothing Then
-                        registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(x64filePath, False)
+                        registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(x64KeyPath, False)
                     End If
                     locationName = registryKey.GetValue("Location").ToString
                     registryKey.Close()
