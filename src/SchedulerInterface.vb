@@ -1073,7 +1073,7 @@ Public Class SchedulerInterface
                                        ", task_data_value=@task_data_value" & _
                                        ", update_dt=dbo.offsetdate(" & _
                                         gTimeOffset.ToString & ")" & _
-                                       ", status= '" & sTaskStatus.ToString & "' " & _
+                                       ", status= '" & sTaskStatus & "' " & _
                                        "where external_task_id=" & _
                                        externalTaskId.ToString & " else "
 
@@ -1088,7 +1088,7 @@ Public Class SchedulerInterface
                                         gTimeOffset.ToString & ")," & _
                                        "@task_data_key, @task_data_value,dbo.offsetdate(" & _
                                         gTimeOffset.ToString & "), '" & _
-                                       sTaskStatus.ToString & "')"
+                                       sTaskStatus & "')"
 
                 Using sqlCmd As New SqlCommand(sSqlCmd1, DbConnection1)
                     ' Nothing strings are sent as empty strings, so these columns get '' rather
