@@ -461,7 +461,7 @@ Public Class SchedulerInterface
                                               ByVal appointmentList As ArrayList) As Integer
         Dim dr As SqlDataReader
 
-        Dim sRetVal As String
+        Dim sSql As String
         Dim sSelectSql, sSelectSqlUpdates, sFromSql, sWhereSql As String
         Dim retCode As Integer
 
@@ -469,7 +469,7 @@ Public Class SchedulerInterface
         sSelectSqlUpdates = ""
         sWhereSql = ""
         sFromSql = ""
-        sRetVal = ""
+        sSql = ""
         retCode = 0
 
         If IsConnectedToDB() = True Then
@@ -551,12 +551,12 @@ Public Class SchedulerInterface
                                 " and a.status_id*=s.status_id"
                 End If
 
-                sRetVal = sSelectSql & sFromSql
+                sSql = sSelectSql & sFromSql
                 If sWhereSql <> "" Then
-                    sRetVal = sRetVal & "where " & sWhereSql & sSelectSqlUpdates
+                    sSql = sSql & "where " & sWhereSql & sSelectSqlUpdates
                 End If
 
-                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sRetVal)
+                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sSql)
                 Do While dr.Read()
                     Dim appointmentData As New AppointmentDataStruct
 
@@ -605,14 +605,14 @@ Public Class SchedulerInterface
     Private Function GetOfficesFromDb(ByVal officeId As Integer, ByVal officeList As ArrayList) As Integer
         Dim dr As SqlDataReader
 
-        Dim sRetVal As String
+        Dim sSql As String
         Dim sSelectSql, sFromSql, sWhereSql As String
         Dim retCode As Integer
         Dim officeData As OfficeDataStruct
 
         sSelectSql = ""
         sFromSql = ""
-        sRetVal = ""
+        sSql = ""
         sWhereSql = ""
         retCode = 0
 
@@ -634,13 +634,13 @@ Public Class SchedulerInterface
                     sWhereSql = " office_id > " & officeId.ToString & " "
                 End If
 
-                sRetVal = sSelectSql & sFromSql
+                sSql = sSelectSql & sFromSql
 
                 If Not sWhereSql = "" Then
-                    sRetVal = sRetVal & "where " & sWhereSql
+                    sSql = sSql & "where " & sWhereSql
                 End If
 
-                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sRetVal)
+                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sSql)
                 Do While dr.Read()
                     officeData = Nothing
 
@@ -680,14 +680,14 @@ Public Class SchedulerInterface
     Private Function GetProvidersFromDb(ByVal providerId As Integer, ByVal providerList As ArrayList) As Integer
         Dim dr As SqlDataReader
 
-        Dim sRetVal As String
+        Dim sSql As String
         Dim sSelectSql, sFromSql, sWhereSql As String
         Dim retCode As Integer
         Dim providerData As ProviderDataStruct
 
         sSelectSql = ""
         sFromSql = ""
-        sRetVal = ""
+        sSql = ""
         sWhereSql = ""
         retCode = 0
 
@@ -709,13 +709,13 @@ Public Class SchedulerInterface
                     sWhereSql = " provider_id > " & providerId.ToString & " "
                 End If
 
-                sRetVal = sSelectSql & sFromSql
+                sSql = sSelectSql & sFromSql
 
                 If Not sWhereSql = "" Then
-                    sRetVal = sRetVal & "where " & sWhereSql
+                    sSql = sSql & "where " & sWhereSql
                 End If
 
-                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sRetVal)
+                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sSql)
                 Do While dr.Read()
                     providerData = Nothing
 
@@ -753,7 +753,7 @@ Public Class SchedulerInterface
                                           ByVal bHasPhone As Boolean, ByVal patientList As ArrayList) As Integer
         Dim dr As SqlDataReader
 
-        Dim sRetVal As String
+        Dim sSql As String
         Dim sSelectSql, sFromSql, sWhereSql As String
         Dim retCode As Integer
         Dim patientData As PatientDataStruct
@@ -765,7 +765,7 @@ Public Class SchedulerInterface
 
         sSelectSql = ""
         sFromSql = ""
-        sRetVal = ""
+        sSql = ""
         sWhereSql = ""
         retCode = 0
 
@@ -790,13 +790,13 @@ Public Class SchedulerInterface
                     sWhereSql = " patient_id > " & patientId.ToString & " "
                 End If
 
-                sRetVal = sSelectSql & sFromSql
+                sSql = sSelectSql & sFromSql
 
                 If Not sWhereSql = "" Then
-                    sRetVal = sRetVal & "where " & sWhereSql
+                    sSql = sSql & "where " & sWhereSql
                 End If
 
-                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sRetVal)
+                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sSql)
                 Do While dr.Read()
                     patientData = Nothing
                     ' A fresh list is created for each row. Reusing one list would leave every
@@ -906,7 +906,7 @@ Public Class SchedulerInterface
                                     ByVal taskList As ArrayList) As Integer
         Dim dr As SqlDataReader
 
-        Dim sRetVal As String
+        Dim sSql As String
         Dim sSelectSql, sFromSql, sWhereSql As String
         Dim retCode As Integer
         Dim taskData As TaskStruct
@@ -914,7 +914,7 @@ Public Class SchedulerInterface
 
         sSelectSql = ""
         sFromSql = ""
-        sRetVal = ""
+        sSql = ""
         sWhereSql = ""
         retCode = 0
 
@@ -978,13 +978,13 @@ Public Class SchedulerInterface
                     sWhereSql = sWhereSql & " a.status = 'Pending' "
                 End If
 
-                sRetVal = sSelectSql & sFromSql
+                sSql = sSelectSql & sFromSql
 
                 If Not sWhereSql = "" Then
-                    sRetVal = sRetVal & "where " & sWhereSql
+                    sSql = sSql & "where " & sWhereSql
                 End If
 
-                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sRetVal)
+                dr = dbHelper.ExecuteReader(DbConnection1, CommandType.Text, sSql)
                 Do While dr.Read()
                     taskData = Nothing
 
